@@ -82,15 +82,15 @@ Class PDFSigner
 
         ' If SigningMethod matches none of SELF, VERI or WIN, SetCrypto is never called.
         If SigningMethod = "SELF" Then
-            appearance.SetCrypto(myCert.Akp, myCert.Chain, Nothing, PdfSignatureAppearance.SELF_SIGNED)
+            appearance.SetCrypto(myCert.Akp, myCert.Chain, Nothing, PdfSignatureAppearance.SelfSigned)
         End If
 
         If SigningMethod = "VERI" Then
-            appearance.SetCrypto(myCert.Akp, myCert.Chain, Nothing, PdfSignatureAppearance.VERISIGN_SIGNED)
+            appearance.SetCrypto(myCert.Akp, myCert.Chain, Nothing, PdfSignatureAppearance.VerisignSigned)
         End If
 
         If SigningMethod = "WIN" Then
-            appearance.SetCrypto(myCert.Akp, myCert.Chain, Nothing, PdfSignatureAppearance.WINCER_SIGNED)
+            appearance.SetCrypto(myCert.Akp, myCert.Chain, Nothing, PdfSignatureAppearance.WincerSigned)
         End If
         If LoactionOthers = True Then
             appearance.Location = SigLocation
@@ -225,15 +225,15 @@ Class PDFSigner
         Dim appearance As PdfSignatureAppearance = stamper.SignatureAppearance
 
         If SigningMethod = "SELF" Then
-            appearance.SetCrypto(myCertTSA.Akp, myCertTSA.Chain, Nothing, PdfSignatureAppearance.SELF_SIGNED)
+            appearance.SetCrypto(myCertTSA.Akp, myCertTSA.Chain, Nothing, PdfSignatureAppearance.SelfSigned)
         End If
 
         If SigningMethod = "VERI" Then
-            appearance.SetCrypto(myCertTSA.Akp, myCertTSA.Chain, Nothing, PdfSignatureAppearance.VERISIGN_SIGNED)
+            appearance.SetCrypto(myCertTSA.Akp, myCertTSA.Chain, Nothing, PdfSignatureAppearance.VerisignSigned)
         End If
 
         If SigningMethod = "WIN" Then
-            appearance.SetCrypto(myCertTSA.Akp, myCertTSA.Chain, Nothing, PdfSignatureAppearance.WINCER_SIGNED)
+            appearance.SetCrypto(myCertTSA.Akp, myCertTSA.Chain, Nothing, PdfSignatureAppearance.WincerSigned)
         End If
         If LoactionOthers = True Then
             appearance.Location = SigLocation
@@ -324,7 +324,7 @@ Class PDFSigner
         End If
 
         'Configuration to have the signature correctly prepared to have the estimated size
-        Dim dic As PdfSignature = New PdfSignature(PdfName.ADOBE_PPKLITE, New PdfName("adbe.pkcs7.detached"))
+        Dim dic As PdfSignature = New PdfSignature(PdfName.AdobePpklite, New PdfName("adbe.pkcs7.detached"))
         ' These values are empty unless the matching Others flag set them on the appearance.
         dic.Reason = appearance.Reason
         dic.Location = appearance.Location
@@ -337,7 +337,7 @@ Class PDFSigner
         'Here the same estimated size is set
         'which is used during the signature process by using the PdfSignature.
         Dim estimatedSize As Integer = 15000
-        Dim exc As New Dictionary(Of PdfName, Integer)
+        Dim exc As New System.util.NullValueDictionary(Of PdfName, Integer)
         ' The hex-encoded signature takes two characters per byte, plus two for the enclosing
         ' angle brackets. With 15000 bytes that reserves 30002 characters for Contents.
         exc(PdfName.CONTENTS) = estimatedSize * 2 + 2
@@ -353,7 +353,7 @@ Class PDFSigner
         ' The range stream yields every byte of the output except the reserved Contents
         ' placeholder. That is what the signature digest covers, so it is only available after
         ' PreClose.
-        Dim sap As Stream = appearance.GetRangeStream()
+        Dim sap As Stream = appearance.RangeStream
         Dim buf(8191) As Byte
         Dim bytesread As Integer
 
@@ -377,8 +377,8 @@ Class PDFSigner
         If myCertTSA.Chain.Length >= 2 Then
             Dim url As String = PdfPKCS7.GetOCSPURL(myCertTSA.Chain(0))
             If url IsNot Nothing AndAlso url.Length > 0 Then
-                Dim operation As OcspClientBouncyCastle = New OcspClientBouncyCastle
-                ocspBytes = operation.GetEncoded(myCertTSA.Chain(0), myCertTSA.Chain(1), url)
+                Dim operation As OcspClientBouncyCastle = New OcspClientBouncyCastle(myCertTSA.Chain(0), myCertTSA.Chain(1), url)
+                ocspBytes = operation.GetEncoded()
             End If
         End If
 
