@@ -411,10 +411,10 @@ Class PDFSigner
 
         Else
 
-            ' Without a timestamp server use the default GetEncodedPKCS7,
-            '   which includes the current time as signing time
+            ' Without a timestamp server no token is added; the signing time and the OCSP
+            '   bytes must still be the ones signed above
 
-            Dim encodedDefaultPKCS7 As Byte() = pk.GetEncodedPKCS7(hash, tsasigntime)
+            Dim encodedDefaultPKCS7 As Byte() = pk.GetEncodedPKCS7(hash, tsasigntime, Nothing, ocspBytes)
             Array.Copy(encodedDefaultPKCS7, 0, fou, 0, encodedDefaultPKCS7.Length)
             If estimatedSize + 2 < encodedDefaultPKCS7.Length Then
                 Throw New Exception("Not enough space for signature")

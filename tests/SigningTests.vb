@@ -128,6 +128,32 @@ Public Class SigningTests
     End Sub
 
     <Fact>
+    Sub SignsWithTimestampAndOcsp()
+        Dim fields = New PdfReader(Sign(MakePdf(), "TSAUrl=http://127.0.0.1:8889/", "DSHashAlgorithm=SHA-512")).AcroFields
+        Dim name = fields.GetSignatureNames().Single()
+        Dim signature = fields.VerifySignature(name)
+        Assert.True(signature.Verify())
+        Assert.True(fields.SignatureCoversWholeDocument(name))
+        Assert.NotNull(signature.TimeStampToken)
+        Assert.True(signature.VerifyTimestampImprint())
+        Assert.NotNull(signature.Ocsp)
+        Assert.Equal("SHA512", signature.GetHashAlgorithm())
+
+        ' A chain of one holds no issuer to ask the responder with.
+        fields = New PdfReader(Sign(MakePdf(), "TSAUrl=http://127.0.0.1:8889/", "CertFile=stubs/pki/self.p12")).AcroFields
+        Assert.Null(fields.VerifySignature(fields.GetSignatureNames().Single()).Ocsp)
+    End Sub
+
+    <Fact>
+    Sub SignsWithoutTimestampServer()
+        Dim fields = New PdfReader(Sign(MakePdf(), "TSAUrl=", "DSHashAlgorithm=SHA-384")).AcroFields
+        Dim signature = fields.VerifySignature(fields.GetSignatureNames().Single())
+        Assert.True(signature.Verify())
+        Assert.Null(signature.TimeStampToken)
+        Assert.Equal("SHA384", signature.GetHashAlgorithm())
+    End Sub
+
+    <Fact>
     Sub ReportsFailuresInOneLine()
         Dim input = MakePdf()
         Dim wrong = Run(input, input & ".out", "CertFile=stubs/pki/signer.p12", "CertPassword=wrong")
