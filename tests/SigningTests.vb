@@ -35,14 +35,17 @@ Public Class SigningTests
 
     Function MakePdf(Optional pages As Integer = 1) As String
         Dim file = Path.Combine(Folder, "in.pdf")
-        Dim document As New Document()
-        PdfWriter.GetInstance(document, New FileStream(file, FileMode.Create))
-        document.Open()
-        For page = 1 To pages
-            document.NewPage()
-            document.Add(New Paragraph("Page " & page))
-        Next
-        document.Close()
+        ' The stream is closed here, not left to the collector, so a second call may write the file again.
+        Using stream As New FileStream(file, FileMode.Create)
+            Dim document As New Document()
+            PdfWriter.GetInstance(document, stream)
+            document.Open()
+            For page = 1 To pages
+                document.NewPage()
+                document.Add(New Paragraph("Page " & page))
+            Next
+            document.Close()
+        End Using
         Return file
     End Function
 
@@ -64,10 +67,11 @@ Public Class SigningTests
                           "SigContact=signer@example.org", "SigningContactOthers=True", "SigLocation=Office", "LoactionOthers=True")
         Dim fields = New PdfReader(output).AcroFields
         Dim name = fields.GetSignatureNames().Single()
-        Assert.True(Verifies(fields, name))
+        Dim signature = fields.VerifySignature(name)
+        Assert.True(signature.Verify())
         Assert.True(fields.SignatureCoversWholeDocument(name))
-        Assert.Equal("Approved", fields.VerifySignature(name).Reason)
-        Assert.Equal("Office", fields.VerifySignature(name).Location)
+        Assert.Equal("Approved", signature.Reason)
+        Assert.Equal("Office", signature.Location)
     End Sub
 
     <Fact>
