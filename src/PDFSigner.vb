@@ -146,7 +146,8 @@ Class PDFSigner
             appearance.SetVisibleSignature(New Rectangle(Left, Top, Left + Width, Top + Height), SignOnPage, SignFieldName)
         End If
 
-        If EncryptPassword = True Then
+        ' Append mode cannot change encryption, so there the input's encryption stays.
+        If EncryptPassword = True AndAlso AllowMultipleSignature = False Then
             Dim userpwd As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strUserpwd)
             Dim ownerpwd As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strOwnerPassword)
 
@@ -283,7 +284,7 @@ Class PDFSigner
             appearance.SetVisibleSignature(New Rectangle(Left, Top, Left + Width, Top + Height), SignOnPage, SignFieldName)
         End If
 
-        If EncryptPassword = True Then
+        If EncryptPassword = True AndAlso AllowMultipleSignature = False Then
             Dim userpwd As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strUserpwd)
             Dim ownerpwd As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strOwnerPassword)
 
@@ -397,10 +398,10 @@ Class PDFSigner
                 ' If you want to use or set ocspBytes pass them to the method, if not just leave as is Nothing
                 Dim encodedPKCS7 As Byte() = pk.GetEncodedPKCS7(hash, tsasigntime, myCertTSA.Tsc, ocspBytes)
 
-                Array.Copy(encodedPKCS7, 0, fou, 0, encodedPKCS7.Length)
-                If estimatedSize + 2 < encodedPKCS7.Length Then
+                If estimatedSize < encodedPKCS7.Length Then
                     Throw New Exception("Not enough space for signature")
                 End If
+                Array.Copy(encodedPKCS7, 0, fou, 0, encodedPKCS7.Length)
                 encodedPKCS7 = Nothing
             Catch ex As Exception
 
@@ -415,10 +416,10 @@ Class PDFSigner
             '   bytes must still be the ones signed above
 
             Dim encodedDefaultPKCS7 As Byte() = pk.GetEncodedPKCS7(hash, tsasigntime, Nothing, ocspBytes)
-            Array.Copy(encodedDefaultPKCS7, 0, fou, 0, encodedDefaultPKCS7.Length)
-            If estimatedSize + 2 < encodedDefaultPKCS7.Length Then
+            If estimatedSize < encodedDefaultPKCS7.Length Then
                 Throw New Exception("Not enough space for signature")
             End If
+            Array.Copy(encodedDefaultPKCS7, 0, fou, 0, encodedDefaultPKCS7.Length)
             encodedDefaultPKCS7 = Nothing
 
         End If

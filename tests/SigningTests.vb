@@ -102,7 +102,9 @@ Public Class SigningTests
 
     <Fact>
     Sub SignsPasswordProtectedInput()
-        Dim output = Sign(SignEncrypted(), "OpenPassword=True", "strOpenPassword=owner", "AllowMultipleSignature=True")
+        ' Append mode keeps the input's encryption, even when EncryptPassword asks for it again.
+        Dim output = Sign(SignEncrypted(), "OpenPassword=True", "strOpenPassword=owner", "AllowMultipleSignature=True",
+                          "EncryptPassword=True", "strUserpwd=user", "strOwnerPassword=owner")
         Assert.Throws(Of BadPasswordException)(Function() New PdfReader(output))
         Dim fields = New PdfReader(output, Encoding.ASCII.GetBytes("user")).AcroFields
         Assert.Equal(2, fields.GetSignatureNames().Count)
@@ -150,7 +152,7 @@ Public Class SigningTests
 
     <Fact>
     Sub SignsWithoutTimestampServer()
-        Dim fields = New PdfReader(Sign(MakePdf(), "TSAUrl=", "DSHashAlgorithm=SHA-384")).AcroFields
+        Dim fields = New PdfReader(Sign(MakePdf(), "TSAUrl=", "DSHashAlgorithm=SHA-384", "AllowMultipleSignature=True", "EncryptPassword=True")).AcroFields
         Dim signature = fields.VerifySignature(fields.GetSignatureNames().Single())
         Assert.True(signature.Verify())
         Assert.Null(signature.TimeStampToken)
