@@ -55,7 +55,7 @@ Class PDFSigner
     ''' Uses myCert, so the instance must come from a constructor that takes a Cert. Both Sign
     ''' methods also need metadata to be set.
     ''' </summary>
-    Public Sub Sign(SigReason As String, SigContact As String, SigLocation As String, Left As Integer, Top As Integer, Width As Integer, Height As Integer, SignOnPage As Integer, SignFieldName As String, VisibleSignature As Boolean, LoactionOthers As Boolean, SigningReasonOthers As Boolean, SigningContactOthers As Boolean, strUserpwd As String, strOwnerPassword As String, strOpenPassword As String)
+    Public Sub Sign(SigReason As String, SigContact As String, SigLocation As String, Left As Integer, Top As Integer, Width As Integer, Height As Integer, SignOnPage As Integer, SignFieldName As String, VisibleSignature As Boolean, LocationOthers As Boolean, SigningReasonOthers As Boolean, SigningContactOthers As Boolean, strUserpwd As String, strOwnerPassword As String, strOpenPassword As String)
         Dim reader As PdfReader
         ' ASCII encoding turns every non-ASCII character into '?', so such passwords will not
         ' match.
@@ -92,7 +92,7 @@ Class PDFSigner
         If SigningMethod = "WIN" Then
             appearance.SetCrypto(myCert.Akp, myCert.Chain, Nothing, PdfSignatureAppearance.WincerSigned)
         End If
-        If LoactionOthers = True Then
+        If LocationOthers = True Then
             appearance.Location = SigLocation
         End If
 
@@ -206,7 +206,7 @@ Class PDFSigner
     ''' Builds the detached PKCS#7 signature by hand so a timestamp and an OCSP response can be
     ''' embedded. Uses myCertTSA, so the instance must come from the CertTSA constructor.
     ''' </summary>
-    Public Sub SignTSA(SigReason As String, SigContact As String, SigLocation As String, Left As Integer, Top As Integer, Width As Integer, Height As Integer, SignOnPage As Integer, SignFieldName As String, VisibleSignature As Boolean, LoactionOthers As Boolean, SigningReasonOthers As Boolean, SigningContactOthers As Boolean, strUserpwd As String, strOwnerPassword As String, strOpenPassword As String)
+    Public Sub SignTSA(SigReason As String, SigContact As String, SigLocation As String, Left As Integer, Top As Integer, Width As Integer, Height As Integer, SignOnPage As Integer, SignFieldName As String, VisibleSignature As Boolean, LocationOthers As Boolean, SigningReasonOthers As Boolean, SigningContactOthers As Boolean, strUserpwd As String, strOwnerPassword As String, strOpenPassword As String)
         Dim reader As PdfReader
         If OpenPassword = True Then
             Dim openpass As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strOpenPassword)
@@ -236,7 +236,7 @@ Class PDFSigner
         If SigningMethod = "WIN" Then
             appearance.SetCrypto(myCertTSA.Akp, myCertTSA.Chain, Nothing, PdfSignatureAppearance.WincerSigned)
         End If
-        If LoactionOthers = True Then
+        If LocationOthers = True Then
             appearance.Location = SigLocation
         End If
 

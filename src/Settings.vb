@@ -56,7 +56,7 @@ Module Settings
             End If
             CallByName(signer, method, CallType.Method, Text("SigReason"), Text("SigContact"), Text("SigLocation"),
                        Number("Left", 0), Number("Top", 0), Number("Width", 0), Number("Height", 0), Number("SignOnPage", 1),
-                       Given("SignFieldName"), Flag("VisibleSignature"), Flag("LoactionOthers"), Flag("SigningReasonOthers"),
+                       Given("SignFieldName"), Flag("VisibleSignature"), Flag("LocationOthers"), Flag("SigningReasonOthers"),
                        Flag("SigningContactOthers"), Text("strUserpwd"), Text("strOwnerPassword"), Text("strOpenPassword"))
         Catch ex As Exception
             Console.Error.WriteLine(ex.Message)

@@ -64,7 +64,7 @@ Public Class SigningTests
     <InlineData("WIN")>
     Sub SignsWithEachMethod(method As String)
         Dim output = Sign(MakePdf(), "SigningMethod=" & method, "SigReason=Approved", "SigningReasonOthers=True",
-                          "SigContact=signer@example.org", "SigningContactOthers=True", "SigLocation=Office", "LoactionOthers=True")
+                          "SigContact=signer@example.org", "SigningContactOthers=True", "SigLocation=Office", "LocationOthers=True")
         Dim fields = New PdfReader(output).AcroFields
         Dim name = fields.GetSignatureNames().Single()
         Dim signature = fields.VerifySignature(name)
