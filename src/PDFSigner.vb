@@ -111,32 +111,32 @@ Class PDFSigner
             If OwnImagePath = True Then
                 If SignViewSplit = True Then
 
-                    Dim ab As Image = Image.GetInstance(ImagePath)
+                    Dim signatureImage As Image = Image.GetInstance(ImagePath)
                     If CustomSignUsed = True Then
                         appearance.Layer2Text = CustomSignText
                     End If
                     ' Acro6Layers must be on for the graphic layer to be drawn as set below.
                     appearance.Acro6Layers = True
-                    appearance.SignatureGraphic = ab
+                    appearance.SignatureGraphic = signatureImage
                     appearance.Render = PdfSignatureAppearance.SignatureRender.GraphicAndDescription
-                    ab = Nothing
+                    signatureImage = Nothing
                 End If
 
                 If SignViewFull = True Then
-                    Dim a As Rectangle
-                    a = stamper.Reader.GetPageSize(SignOnPage)
+                    Dim pageSize As Rectangle
+                    pageSize = stamper.Reader.GetPageSize(SignOnPage)
 
-                    Dim ab As Image = Image.GetInstance(ImagePath)
+                    Dim signatureImage As Image = Image.GetInstance(ImagePath)
                     If CustomSignUsed = True Then
                         appearance.Layer2Text = CustomSignText
                     End If
-                    appearance.Image = ab
+                    appearance.Image = signatureImage
                     appearance.Acro6Layers = True
-                    appearance.SignatureGraphic = ab
+                    appearance.SignatureGraphic = signatureImage
                     appearance.Render = PdfSignatureAppearance.SignatureRender.GraphicAndDescription
 
-                    ab = Nothing
-                    a = Nothing
+                    signatureImage = Nothing
+                    pageSize = Nothing
                 End If
 
             End If
@@ -253,31 +253,31 @@ Class PDFSigner
             If OwnImagePath = True Then
                 If SignViewSplit = True Then
 
-                    Dim ab As Image = Image.GetInstance(ImagePath)
+                    Dim signatureImage As Image = Image.GetInstance(ImagePath)
                     If CustomSignUsed = True Then
                         appearance.Layer2Text = CustomSignText
                     End If
                     appearance.Acro6Layers = True
-                    appearance.SignatureGraphic = ab
+                    appearance.SignatureGraphic = signatureImage
                     appearance.Render = PdfSignatureAppearance.SignatureRender.GraphicAndDescription
-                    ab = Nothing
+                    signatureImage = Nothing
                 End If
 
                 If SignViewFull = True Then
-                    Dim a As Rectangle
-                    a = stamper.Reader.GetPageSize(SignOnPage)
+                    Dim pageSize As Rectangle
+                    pageSize = stamper.Reader.GetPageSize(SignOnPage)
 
-                    Dim ab As Image = Image.GetInstance(ImagePath)
+                    Dim signatureImage As Image = Image.GetInstance(ImagePath)
                     If CustomSignUsed = True Then
                         appearance.Layer2Text = CustomSignText
                     End If
-                    appearance.Image = ab
+                    appearance.Image = signatureImage
                     appearance.Acro6Layers = True
-                    appearance.SignatureGraphic = ab
+                    appearance.SignatureGraphic = signatureImage
                     appearance.Render = PdfSignatureAppearance.SignatureRender.GraphicAndDescription
 
-                    ab = Nothing
-                    a = Nothing
+                    signatureImage = Nothing
+                    pageSize = Nothing
                 End If
 
             End If
@@ -338,14 +338,14 @@ Class PDFSigner
         'Here the same estimated size is set
         'which is used during the signature process by using the PdfSignature.
         Dim estimatedSize As Integer = 15000
-        Dim exc As New System.util.NullValueDictionary(Of PdfName, Integer)
+        Dim exclusionSizes As New System.util.NullValueDictionary(Of PdfName, Integer)
         ' The hex-encoded signature takes two characters per byte, plus two for the enclosing
         ' angle brackets. With 15000 bytes that reserves 30002 characters for Contents.
-        exc(PdfName.CONTENTS) = estimatedSize * 2 + 2
+        exclusionSizes(PdfName.CONTENTS) = estimatedSize * 2 + 2
         ' PreClose fixes the file layout. The crypto dictionary, appearance and encryption
         ' settings must all be set before this call.
-        appearance.PreClose(exc)
-        exc = Nothing
+        appearance.PreClose(exclusionSizes)
+        exclusionSizes = Nothing
 
         ' This prepares the SignaturePKCS7 etc during the signature process.
         Dim pk As PdfPKCS7 = New PdfPKCS7(myCertTSA.Akp, myCertTSA.Chain, Nothing, DSHashAlgorithm, False)
@@ -354,13 +354,13 @@ Class PDFSigner
         ' The range stream yields every byte of the output except the reserved Contents
         ' placeholder. That is what the signature digest covers, so it is only available after
         ' PreClose.
-        Dim sap As Stream = appearance.RangeStream
+        Dim rangeStream As Stream = appearance.RangeStream
         Dim buf(8191) As Byte
         Dim bytesread As Integer
 
         ' Read returns 0 at end of stream. InlineAssignHelper stores the count in bytesread and
         ' also returns it for the loop test.
-        Do While (InlineAssignHelper(bytesread, sap.Read(buf, 0, buf.Length))) > 0
+        Do While (InlineAssignHelper(bytesread, rangeStream.Read(buf, 0, buf.Length))) > 0
 
             messageDigest.BlockUpdate(buf, 0, bytesread)
         Loop
@@ -378,8 +378,8 @@ Class PDFSigner
         If myCertTSA.Chain.Length >= 2 Then
             Dim url As String = PdfPKCS7.GetOCSPURL(myCertTSA.Chain(0))
             If url IsNot Nothing AndAlso url.Length > 0 Then
-                Dim operation As OcspClientBouncyCastle = New OcspClientBouncyCastle(myCertTSA.Chain(0), myCertTSA.Chain(1), url)
-                ocspBytes = operation.GetEncoded()
+                Dim ocspClient As OcspClientBouncyCastle = New OcspClientBouncyCastle(myCertTSA.Chain(0), myCertTSA.Chain(1), url)
+                ocspBytes = ocspClient.GetEncoded()
             End If
         End If
 
@@ -391,7 +391,7 @@ Class PDFSigner
         ' The signature is copied into this zero-filled buffer, so Contents always fills exactly
         ' the space reserved above. The encoded PKCS#7 must not be longer than estimatedSize
         ' bytes.
-        Dim fou = New Byte(estimatedSize - 1) {}
+        Dim paddedSignature = New Byte(estimatedSize - 1) {}
         If myCertTSA.Tsc IsNot Nothing Then
             Try
                 ' gets the encoded PKCS7 signature with timestamp
@@ -401,7 +401,7 @@ Class PDFSigner
                 If estimatedSize < encodedPKCS7.Length Then
                     Throw New Exception("Not enough space for signature")
                 End If
-                Array.Copy(encodedPKCS7, 0, fou, 0, encodedPKCS7.Length)
+                Array.Copy(encodedPKCS7, 0, paddedSignature, 0, encodedPKCS7.Length)
                 encodedPKCS7 = Nothing
             Catch ex As Exception
 
@@ -419,33 +419,33 @@ Class PDFSigner
             If estimatedSize < encodedDefaultPKCS7.Length Then
                 Throw New Exception("Not enough space for signature")
             End If
-            Array.Copy(encodedDefaultPKCS7, 0, fou, 0, encodedDefaultPKCS7.Length)
+            Array.Copy(encodedDefaultPKCS7, 0, paddedSignature, 0, encodedDefaultPKCS7.Length)
             encodedDefaultPKCS7 = Nothing
 
         End If
 
-        Dim dic2 As PdfDictionary = New PdfDictionary
-        dic2.Put(PdfName.CONTENTS, New PdfString(fou).SetHexWriting(True))
+        Dim update As PdfDictionary = New PdfDictionary
+        update.Put(PdfName.CONTENTS, New PdfString(paddedSignature).SetHexWriting(True))
         ' This writes the signature into the placeholder reserved by PreClose; stamper.Close then
         ' finishes the file.
-        appearance.Close(dic2)
+        appearance.Close(update)
         stamper.Close()
 
         ' Release memory resources
         authAttributeBytes = Nothing
-        fou = Nothing
+        paddedSignature = Nothing
         ocspBytes = Nothing
         hash = Nothing
         tsasigntime = Nothing
         buf = Nothing
         bytesread = Nothing
-        sap = Nothing
+        rangeStream = Nothing
         messageDigest = Nothing
         pk = Nothing
         estimatedSize = Nothing
 
         dic = Nothing
-        dic2 = Nothing
+        update = Nothing
         stamper = Nothing
         appearance = Nothing
         reader = Nothing
