@@ -325,7 +325,7 @@ Class PDFSigner
         End If
 
         'Configuration to have the signature correctly prepared to have the estimated size
-        Dim dic As PdfSignature = New PdfSignature(PdfName.AdobePpklite, New PdfName("adbe.pkcs7.detached"))
+        Dim dic As PdfSignature = New PdfSignature(PdfName.AdobePpklite, PdfName.AdbePkcs7Detached)
         ' These values are empty unless the matching Others flag set them on the appearance.
         dic.Reason = appearance.Reason
         dic.Location = appearance.Location
