@@ -170,9 +170,6 @@ Class PDFSigner
             ' Encryption is only changed outside append mode. Here no passwords are set, but the
             ' PDFsecurity permissions are still applied.
             If AllowMultipleSignature = False Then
-                Dim userpwd As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strUserpwd)
-                Dim ownerpwd As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strOwnerPassword)
-
                 If PDFEncryptionHashAlgorithm = "40-bit ARC4 encryption" Then
                     stamper.SetEncryption(Nothing, Nothing, PDFsecurity, PdfWriter.STANDARD_ENCRYPTION_40)
                 ElseIf PDFEncryptionHashAlgorithm = "128-bit ARC4 encryption" Then
@@ -184,8 +181,6 @@ Class PDFSigner
                 Else
                     stamper.SetEncryption(Nothing, Nothing, PDFsecurity, PdfWriter.ENCRYPTION_AES_128)
                 End If
-                userpwd = Nothing
-                ownerpwd = Nothing
             End If
 
         End If
@@ -304,9 +299,6 @@ Class PDFSigner
         Else
 
             If AllowMultipleSignature = False Then
-                Dim userpwd As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strUserpwd)
-                Dim ownerpwd As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(strOwnerPassword)
-
                 If PDFEncryptionHashAlgorithm = "40-bit ARC4 encryption" Then
                     stamper.SetEncryption(Nothing, Nothing, PDFsecurity, PdfWriter.STANDARD_ENCRYPTION_40)
                 ElseIf PDFEncryptionHashAlgorithm = "128-bit ARC4 encryption" Then
@@ -318,8 +310,6 @@ Class PDFSigner
                 Else
                     stamper.SetEncryption(Nothing, Nothing, PDFsecurity, PdfWriter.ENCRYPTION_AES_128)
                 End If
-                userpwd = Nothing
-                ownerpwd = Nothing
             End If
 
         End If
