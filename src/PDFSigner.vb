@@ -348,11 +348,11 @@ Class PDFSigner
         Dim buf(8191) As Byte
         Dim bytesread As Integer
 
-        ' Read returns 0 at end of stream. InlineAssignHelper stores the count in bytesread and
-        ' also returns it for the loop test.
-        Do While (InlineAssignHelper(bytesread, rangeStream.Read(buf, 0, buf.Length))) > 0
-
+        ' Read returns 0 at end of stream.
+        bytesread = rangeStream.Read(buf, 0, buf.Length)
+        Do While bytesread > 0
             messageDigest.BlockUpdate(buf, 0, bytesread)
+            bytesread = rangeStream.Read(buf, 0, buf.Length)
         Loop
         ' The array is sized to the digest output, e.g. 32 bytes for SHA-256.
         Dim hash(messageDigest.GetDigestSize() - 1) As Byte
@@ -441,14 +441,5 @@ Class PDFSigner
         reader = Nothing
 
     End Sub
-
-    ''' <summary>
-    ''' Assigns value to target and returns it, so an assignment can be used inside the While
-    ''' condition.
-    ''' </summary>
-    Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, ByVal value As T) As T
-        target = value
-        Return value
-    End Function
 
 End Class
